@@ -49,4 +49,16 @@ namespace GalvaVik.Designer.ImlParser
         public UnsupportedTagActionType Action;
     }
 
+    public enum AttributePresenceType
+    {
+        optional, required, prohibited
+    }
+
+    /// <summary>
+    /// What a tag of a configured prefix becomes when its prefix lists SupportedTags without it.
+    /// </summary>
+    public enum UnsupportedTagActionType
+    {
+        passthrough, error
+    }
 }

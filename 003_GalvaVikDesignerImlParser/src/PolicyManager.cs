@@ -68,7 +68,7 @@ namespace GalvaVik.Designer.ImlParser
 			System.Xml.XmlTextReader reader = new System.Xml.XmlTextReader(policyFile);
 			XmlValidatingReader xvr = new XmlValidatingReader(reader);    
 			xvr.ValidationType = ValidationType.Schema;
-			xvr.Schemas.Add(IsdXmlSerializer.NameSpaceUri, policySchemaFile);  
+			xvr.Schemas.Add("http://www.imlparser.example/designer/", policySchemaFile);  
 			try
 			{
 				while (xvr.Read())

@@ -1,0 +1,9 @@
+using System.Collections;
+
+namespace GalvaVik.Designer.ImlParser
+{
+    public interface IImlTokenFilter
+    {
+        IList Apply(IList tokenList);
+    }
+}
