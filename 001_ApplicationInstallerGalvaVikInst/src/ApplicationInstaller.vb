@@ -8,7 +8,7 @@ Imports System.Windows.Forms
 ''' Installer component that performs the custom install actions for a web application.
 ''' </summary>
 <RunInstaller(True)> Public Class ApplicationInstaller
-    Inherits Installer
+    Inherits System.Configuration.Install.Installer
 
     ''' <summary>
     ''' Overrides the Install method and performs custom installation actions.
@@ -101,10 +101,9 @@ Imports System.Windows.Forms
             Dim fullName As String
             For Each fullName In resxFiles
                 Dim shortName As String
-                ' LastIndexOf returns -1 when there is no backslash, so +1 keeps the whole
-                ' name. For example, "C:\site\bin\MyApp.Strings.resx" becomes
-                ' "MyApp.Strings.resx".
-                shortName = fullName.Substring(fullName.LastIndexOf("\") + 1)
+                ' The file name without its folder. For example,
+                ' "C:\site\bin\MyApp.Strings.resx" becomes "MyApp.Strings.resx".
+                shortName = Path.GetFileName(fullName)
 
                 ' The application name is everything before the dot.
                 If IsNothing(appName) AndAlso Not shortName.StartsWith("BaseClasses") Then

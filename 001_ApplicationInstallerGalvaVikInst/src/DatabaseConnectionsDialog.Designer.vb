@@ -45,7 +45,6 @@ Partial Public Class DatabaseConnectionsDialog
         '
         'btnOK
         '
-        Me.btnOK.DialogResult = System.Windows.Forms.DialogResult.OK
         Me.btnOK.FlatStyle = System.Windows.Forms.FlatStyle.System
         Me.btnOK.Location = New System.Drawing.Point(344, 328)
         Me.btnOK.Name = "btnOK"

@@ -485,10 +485,9 @@ Public Class DatabaseConnectionsDialog
     End Sub
 
     Private Sub btnOK_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnOK.Click
-        ' btnOK has DialogResult OK, so the form would close. Setting None keeps it open so the
-        ' user can correct the value.
+        ' The dialog closes only once the values are saved, so a missing value keeps it open and
+        ' the user can correct it.
         If SaveCurrentConnection() = False Then
-            Me.DialogResult = DialogResult.None
             Exit Sub
         End If
         ' Walk through the updated database connections
@@ -511,6 +510,7 @@ Public Class DatabaseConnectionsDialog
             ' Runs even if an update or script throws, so the wait cursor is never left on.
             Cursor.Current = Cursors.Arrow
         End Try
+        Me.DialogResult = DialogResult.OK
     End Sub
 
     ''' <summary>
