@@ -257,7 +257,7 @@ Public Class VirtualDirectoryManager
 
     Public Overloads Sub Delete(ByVal sHost As String, ByVal sServer As String, ByVal sVirDirName As String)
 
-        Dim sIISPath As String = GetIISPath(sHost, sServer, sVirDirName)
+        Dim sIISPath As String = GetIISPath(sHost, sServer, "")
         Delete(sIISPath, sVirDirName)
 
     End Sub
