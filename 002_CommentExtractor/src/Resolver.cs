@@ -10,6 +10,7 @@ using PropertyDeclaration = ICSharpCode.SharpRefactory.Parser.AST.VB.PropertyDec
 using ImportsClause = ICSharpCode.SharpRefactory.Parser.AST.VB.UsingDeclaration;
 using ImportsAliasClause = ICSharpCode.SharpRefactory.Parser.AST.VB.UsingAliasDeclaration;
 using ParamModifiers = ICSharpCode.SharpRefactory.Parser.VB.ParamModifiers;
+using CommentExtractor;
 
 public interface IMessageRecipient
 {
@@ -98,7 +99,7 @@ public class Resolver : IDisposable
 
 				foreach (ParameterInfo paramInfo in method.GetParameters()) {
 					ParamModifiers paramModifier = ParamModifiers.In;
-					string paramString = paramInfo.ParameterType.FullName;
+					string paramString = paramInfo.ParameterType.ToString();
 					paramString = paramString.Replace("+", ".");
 					ParamDeclExpr paramExpr = new ParamDeclExpr(
 														new TypeReference(paramString), paramInfo.Name, paramModifier);
@@ -125,7 +126,7 @@ public class Resolver : IDisposable
 
 			foreach (ParameterInfo paramInfo in method.GetParameters()) {
 				ParamModifiers paramModifier = ParamModifiers.In;
-				string paramString = paramInfo.ParameterType.FullName;
+				string paramString = paramInfo.ParameterType.ToString();
 				paramString = paramString.Replace("+", ".");
 				ParamDeclExpr paramExpr = new ParamDeclExpr(
 														new TypeReference(paramString), paramInfo.Name, paramModifier);
@@ -146,7 +147,7 @@ public class Resolver : IDisposable
 
 			foreach (ParameterInfo paramInfo in property.GetIndexParameters()) {
 				ParamModifiers paramModifier = ParamModifiers.In;
-				string paramString = paramInfo.ParameterType.FullName;
+				string paramString = paramInfo.ParameterType.ToString();
 				paramString = paramString.Replace("+", ".");
 				ParamDeclExpr paramExpr = new ParamDeclExpr(
 														new TypeReference(paramString), paramInfo.Name, paramModifier);

@@ -75,7 +75,8 @@ namespace CommentExtractor
 		public object Visit(NamespaceDeclaration namespaceDeclaration, object data)
 		{
 			currentNamespace = namespaceDeclaration;
-            currentNamespace.NameSpace = Common.CombineNames(rootnamespace, currentNamespace.NameSpace);
+            // A Global. namespace stands outside the root namespace.
+            currentNamespace.NameSpace = currentNamespace.NameSpace.StartsWith("Global.") ? currentNamespace.NameSpace.Substring(7) : Common.CombineNames(rootnamespace, currentNamespace.NameSpace);
 			namespaceDeclaration.AcceptChildren(this, data);
 			currentNamespace = getRootnamespace();
 			return null;
