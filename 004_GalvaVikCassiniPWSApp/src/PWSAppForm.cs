@@ -60,7 +60,12 @@ namespace GalvaVik.Cassini.PWSApp
 				return -1;
 			}
 
-			Application.Run(new PWSAppForm(args));
+			// The form is already closed when its start failed.
+			PWSAppForm form = new PWSAppForm(args);
+			if (!form.IsDisposed)
+			{
+				Application.Run(form);
+			}
 						
 			return 0;
 		}

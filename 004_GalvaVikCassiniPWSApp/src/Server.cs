@@ -41,6 +41,8 @@ namespace GalvaVik.Cassini
 
 		public void Start()
 		{
+			// The window's thread alone keeps the program running.
+			Thread.CurrentThread.IsBackground = true;
 			Log("Serving on port " + _port, LOG_NORMAL);
 			while (true)
 			{
@@ -131,12 +133,10 @@ namespace GalvaVik.Cassini
 						if (count <= 0) return;
 						body.Write(buffer, 0, count);
 					}
-					Log(lines[0] + (_logLevel >= LOG_ALL ? "\r\n" + string.Join("\r\n", lines, 1, lines.Length - 1) : ""), LOG_REQUESTS);
-
 					byte[] response = Respond(requestLine[0], requestLine[1], (string[])headers.ToArray(typeof(string)), body.ToArray());
 					stream.Write(response, 0, response.Length);
-					string statusLine = Encoding.ASCII.GetString(response, 0, Math.Min(response.Length, 64)).Split('\r')[0];
-					Log(requestLine[0] + " " + requestLine[1] + " " + statusLine, LOG_REQUESTS);
+					Log(lines[0] + " -> " + Encoding.ASCII.GetString(response, 0, Math.Min(response.Length, 64)).Split('\r')[0], LOG_REQUESTS);
+					Log(string.Join("\r\n", lines, 1, lines.Length - 1), LOG_ALL);
 				}
 			}
 			catch (Exception e)
