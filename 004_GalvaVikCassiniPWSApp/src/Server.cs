@@ -79,7 +79,7 @@ namespace GalvaVik.Cassini
 					bool kept = false;
 					foreach (VirtualDirectory directory in _virtualDirectories)
 					{
-						kept |= key == directory.VirtualPath + "|" + directory.PhysicalPath;
+						kept |= key == Key(directory);
 					}
 					if (!kept)
 					{
@@ -174,7 +174,7 @@ namespace GalvaVik.Cassini
 
 		private Host GetHost(VirtualDirectory directory)
 		{
-			string key = directory.VirtualPath + "|" + directory.PhysicalPath;
+			string key = Key(directory);
 			lock (_hosts)
 			{
 				if (_hosts[key] == null)
@@ -202,6 +202,14 @@ namespace GalvaVik.Cassini
 				}
 				return (Host)_hosts[key];
 			}
+		}
+
+		/// <summary>
+		/// The application of a virtual directory: a new folder makes a new one.
+		/// </summary>
+		private static string Key(VirtualDirectory directory)
+		{
+			return directory.VirtualPath + "|" + directory.PhysicalPath;
 		}
 
 		/// <summary>
