@@ -65,9 +65,10 @@ Public Class InstallerTests
         start.UseShellExecute = False
         start.RedirectStandardOutput = True
         Using run As Process = Process.Start(start)
-            Dim output As String = run.StandardOutput.ReadToEnd()
+            ' A window that nobody answers would keep it running.
+            If Not run.WaitForExit(60000) Then run.Kill()
             run.WaitForExit()
-            Return run.ExitCode.ToString() + " " + output
+            Return run.ExitCode.ToString() + " " + run.StandardOutput.ReadToEnd()
         End Using
     End Function
 

@@ -1,6 +1,10 @@
 Imports System.Security.Principal
 
 Public Class LibraryTests
+    ' Root switches the thread to nobody; any other user may only impersonate itself.
+    Private Shared ReadOnly Self As String = WindowsIdentity.GetCurrent().Name
+    Private Shared ReadOnly Account As String = If(Self = "root", "nobody", Self)
+
     Private Const Connections As String =
         "<add key=""databaseMain"" value=""Provider=SQLOLEDB;Data Source=srv;Initial Catalog=Shop;Integrated Security=SSPI;Connect Timeout=5"" />" +
         "<add key=""DatabaseFile"" value=""Provider=Microsoft.Jet.OLEDB.4.0;Data Source=shop.mdb;Jet OLEDB:Database Password=pw"" />" +
@@ -76,9 +80,9 @@ Public Class LibraryTests
         Dim manager As New VirtualDirectoryManager()
         Assert.False(manager.CreateVirtualDir(dir, "Shop", True, Nothing, True, False, True, "no-such-user", "", ""))
         Assert.DoesNotContain("AppRoot", File.ReadAllText(Path.Combine(dir, "metabase.xml")))
-        Assert.True(manager.CreateVirtualDir(dir, "Shop", True, Nothing, True, False, True, "nobody", "", ""))
+        Assert.True(manager.CreateVirtualDir(dir, "Shop", True, Nothing, True, False, True, Account, "", ""))
         Assert.Equal("/LM/W3SVC/1/Root/Shop", Metabase("Shop", "AppRoot"))
-        Assert.Equal("root", WindowsIdentity.GetCurrent().Name)
+        Assert.Equal(Self, WindowsIdentity.GetCurrent().Name)
         Assert.True(manager.CreateVirtualDirWithoutImpersonation(dir, "Blog", False, Nothing, True, False, True))
         Assert.Equal(dir, Metabase("Blog", "Path"))
     End Sub
@@ -87,10 +91,10 @@ Public Class LibraryTests
     Public Sub ImpersonationSwitchesTheThreadToTheAccount()
         Dim impersonation As New Impersonation()
         Assert.False(impersonation.impersonateValidUser("no-such-user", "", ""))
-        Assert.True(impersonation.impersonateValidUser("nobody", "", ""))
-        Assert.Equal("nobody", WindowsIdentity.GetCurrent().Name)
+        Assert.True(impersonation.impersonateValidUser(Account, "", ""))
+        Assert.Equal(Account, WindowsIdentity.GetCurrent().Name)
         impersonation.undoImpersonation()
-        Assert.Equal("root", WindowsIdentity.GetCurrent().Name)
+        Assert.Equal(Self, WindowsIdentity.GetCurrent().Name)
     End Sub
 
     <Fact>

@@ -30,7 +30,11 @@ Module Site
     End Function
 
     Public Sub UseFrameworkRoot(ByVal dir As String)
-        Registry.LocalMachine.CreateSubKey("Software\Microsoft\.NETFramework").SetValue("InstallRoot", dir)
+        ' A registry of the tests' own, which any user may write and the installutil runs read.
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "registry"))
+        Dim key As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\Microsoft\.NETFramework")
+        key.SetValue("InstallRoot", dir)
+        key.Flush()
     End Sub
 
     Public Function Metabase(ByVal vdir As String, ByVal name As String) As Object

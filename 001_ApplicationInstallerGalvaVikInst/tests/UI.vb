@@ -1,18 +1,24 @@
 ''' <summary>
 ''' Answers the windows that the code under test opens modally: while the action runs, a timer hands
-''' each step in turn the top-most open window.
+''' each step in turn the top-most open window. A window still open once the steps are used up fails the test.
 ''' </summary>
 Module UI
     Public Sub Run(ByVal action As Action, ByVal ParamArray steps As Action(Of Form)())
         Dim pending As New Queue(Of Action(Of Form))(steps)
         Dim failure As Exception = Nothing
+        Dim idleTicks As Integer = 0
         Dim timer As New Timer()
         timer.Interval = 300
         ' A step runs after its tick returns, so that the timer goes on ticking in the windows it opens.
         AddHandler timer.Tick,
             Sub()
-                If pending.Count = 0 OrElse Application.OpenForms.Count = 0 Then Return
+                If Application.OpenForms.Count = 0 Then Return
                 Dim form As Form = Application.OpenForms(Application.OpenForms.Count - 1)
+                If pending.Count = 0 Then
+                    idleTicks += 1
+                    If idleTicks < 20 Then Return
+                    pending.Enqueue(Sub(f) Assert.Fail("Unexpected window: " + f.Text))
+                End If
                 Dim [step] As Action(Of Form) = pending.Dequeue()
                 form.BeginInvoke(New MethodInvoker(
                     Sub()

@@ -43,9 +43,9 @@ public class PWSAppTests
     {
         File.WriteAllText(Path.Combine(bin, "PWSAppDriver.exe.config"), config);
         using (Process driver = Start("PWSAppDriver.exe", steps)) {
-            string output = driver.StandardOutput.ReadToEndAsync().Result;
+            var output = driver.StandardOutput.ReadToEndAsync();
             if (!driver.WaitForExit(120000)) driver.Kill();
-            return output.Replace("\r", "");
+            return output.Result.Replace("\r", "");
         }
     }
 
@@ -162,7 +162,8 @@ public class PWSAppTests
         Assert.Equal("box GalvaVik Personal Web Server: Address already in use\nexit 0\n", output);
         Assert.Contains("] Exception: Address already in use", Log("PWSAppDriver.exe"));
 
-        output = Drive("<configuration><appSettings>", "answer OK", "forms");
+        // Start then goes on with port 80, which only root may take: anyone else sees a second error.
+        output = Drive("<configuration><appSettings>", "answer OK", "answer OK", "forms");
         Assert.StartsWith("box GalvaVik Personal Web Server: Unexpected end of file", output);
         Assert.EndsWith("exit 0\n", output);
     }
