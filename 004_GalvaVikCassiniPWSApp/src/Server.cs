@@ -169,23 +169,37 @@ namespace GalvaVik.Cassini
 				return Response(404, "Not Found", "Content-Type: text/html\r\n", Encoding.UTF8.GetBytes("<html><body><h1>404 Not Found</h1></body></html>"));
 			}
 			string page = path.Substring(Math.Min(path.Length, match.VirtualPath.Length)).TrimStart('/');
-			return GetHost(match).Process(verb, rawUrl, page, query, headers, body, _port);
+			Host host = GetHost(match, null);
+			try
+			{
+				return host.Process(verb, rawUrl, page, query, headers, body, _port);
+			}
+			catch (AppDomainUnloadedException)
+			{
+				// ASP.NET ended the application, as when its web.config changes: a new one serves.
+				return GetHost(match, host).Process(verb, rawUrl, page, query, headers, body, _port);
+			}
 		}
 
-		private Host GetHost(VirtualDirectory directory)
+		/// <summary>
+		/// The Host of a virtual directory's application, made afresh the first time and in place of an ended one.
+		/// </summary>
+		private Host GetHost(VirtualDirectory directory, Host ended)
 		{
 			string key = Key(directory);
 			lock (_hosts)
 			{
-				if (_hosts[key] == null)
+				if (_hosts[key] == null || _hosts[key] == ended)
 				{
 					// ApplicationHost.CreateApplicationHost would look for this program in the site's folder:
-					// the domain is made here with the program's folder as its base, and with the data by
-					// which the ASP.NET runtime finds its application.
+					// the domain is made here with the site's folder as its base and bin as its private path,
+					// the Host loaded from this program's file, and with the data by which the ASP.NET
+					// runtime finds its application.
 					string physicalPath = directory.PhysicalPath.TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar;
 					string id = "PWSApp" + directory.VirtualPath.Replace('/', '_') + "_" + DateTime.Now.Ticks;
 					AppDomainSetup setup = new AppDomainSetup();
-					setup.ApplicationBase = Path.GetDirectoryName(typeof(Host).Assembly.Location);
+					setup.ApplicationBase = physicalPath;
+					setup.PrivateBinPath = "bin";
 					setup.ConfigurationFile = Path.Combine(physicalPath, "web.config");
 					AppDomain domain = AppDomain.CreateDomain(id, null, setup);
 					domain.SetData(".appDomain", "*");
@@ -197,7 +211,7 @@ namespace GalvaVik.Cassini
 					domain.SetData(".hostingInstallDir", Path.GetDirectoryName(typeof(object).Assembly.Location));
 					domain.SetData(".:!MonoAspNetHostedApp!:.", "yes");
 					_domains[key] = domain;
-					_hosts[key] = domain.CreateInstanceAndUnwrap(typeof(Host).Assembly.FullName, typeof(Host).FullName);
+					_hosts[key] = domain.CreateInstanceFromAndUnwrap(typeof(Host).Assembly.Location, typeof(Host).FullName);
 					Log("Application " + directory.VirtualPath + " = " + physicalPath, LOG_NORMAL);
 				}
 				return (Host)_hosts[key];

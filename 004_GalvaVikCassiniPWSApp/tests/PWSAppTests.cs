@@ -44,8 +44,9 @@ public class PWSAppTests
         File.WriteAllText(Path.Combine(bin, "PWSAppDriver.exe.config"), config);
         using (Process driver = Start("PWSAppDriver.exe", steps)) {
             var output = driver.StandardOutput.ReadToEndAsync();
-            if (!driver.WaitForExit(120000)) driver.Kill();
-            return output.Result.Replace("\r", "");
+            bool ended = driver.WaitForExit(120000);
+            if (!ended) driver.Kill();
+            return output.Result.Replace("\r", "") + (ended ? "" : "killed\n");
         }
     }
 
@@ -79,9 +80,21 @@ public class PWSAppTests
     [Fact]
     public void BrowsingRendersPagesServesFilesAndAnswersNotFound()
     {
-        string output = Drive(Config(18091, "requests", "/app=" + NewSite()),
+        // A page whose class the site's bin/ holds, served again after its web.config is added.
+        string site = NewSite();
+        Directory.CreateDirectory(Path.Combine(site, "bin"));
+        var compiled = new Microsoft.CSharp.CSharpCodeProvider().CompileAssemblyFromSource(
+            new System.CodeDom.Compiler.CompilerParameters(new[] {"System.dll", "System.Web.dll"}, Path.Combine(site, "bin", "Lib.dll")),
+            "namespace Lib { public class MyPage : System.Web.UI.Page { public int Twice(int x) { return 2 * x; } } }");
+        Assert.Empty(compiled.Errors);
+        File.WriteAllText(Path.Combine(site, "twice.aspx"), "<%@ Page Language=\"C#\" Inherits=\"Lib.MyPage\" %>twice=<%= Twice(21) %>");
+        File.WriteAllText(Path.Combine(bin, "site-web.config"), "<configuration/>");
+        string output = Drive(Config(18091, "requests", "/app=" + site),
             "get /app/page.aspx?x=1", "get /APP/static.txt", "get /app/missing.aspx", "get /other/page.aspx", "get /application/page.aspx",
+            "get /app/twice.aspx", "copy site-web.config " + site + "/web.config", "wait 2000", "get /app/twice.aspx",
             "click mainMenuItemExit", "answer Yes");
+        Assert.Contains("get /app/twice.aspx 200 twice=42\ncopy site-web.config", output);
+        Assert.Contains("get /app/twice.aspx 200 twice=42\nclick mainMenuItemExit", output);
         Assert.Contains("get /app/page.aspx?x=1 200 Answer=42\n", output);
         Assert.Contains("get /APP/static.txt 200 static content\n", output);
         Assert.Contains("get /app/missing.aspx 404", output);

@@ -105,6 +105,11 @@ public static class Driver
                 File.SetLastWriteTime(files[1], DateTime.Now);
                 Console.WriteLine(step);
                 break;
+            case "append":
+                string[] text = words[1].Split(new char[] {' '}, 2);
+                File.AppendAllText(text[0], text[1]);
+                Console.WriteLine(step);
+                break;
             case "wait":
                 System.Threading.Thread.Sleep(int.Parse(words[1]));
                 break;
