@@ -131,7 +131,7 @@ namespace GalvaVik.Designer.ImlParser
 			string prefix = ReadName(text);
 			Expect(':', text);
 			imlToken.prefixedName = prefix + ":" + ReadName(text);
-			imlToken.attributes = new SortedList();
+			imlToken.attributes = new SortedList(StringComparer.OrdinalIgnoreCase);
 			SkipWhiteSpace(text);
 			if (endTag)
 			{

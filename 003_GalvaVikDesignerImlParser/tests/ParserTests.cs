@@ -117,6 +117,7 @@ public class ParserTests
         Assert.Contains("Lexical error around line 2 column 9", ParseError("<GEN:C>\n</GEN:C>\n<GEN:FIELD NAME=\"a/>\ny"));
         Assert.Contains("Lexical error", ParseError("<GEN:FIELD NAME=\"a\""));
         Assert.Contains("Lexical error", ParseError("<GEN:FIELD NAME=\"a\" ?>"));
+        Assert.Contains("Lexical error around line 1 column", ParseError("x<GEN:FIELD name=\"a\" NAME=\"b\"/>"));
     }
 
     [Fact]
