@@ -46,17 +46,22 @@ Public Class InstallerTests
 
     <Fact>
     Public Sub InstallOpensTheDialogForDatabaseConnections()
-        Dim dir As String = NewSite(Connections)
+        ' A Web.config in the ASP.NET 2.0 namespace, with two connections.
+        Dim dir As String = NewSite(Connections + Connections.Replace("DatabaseMain", "DatabaseLog").Replace("Shop", "Log"))
+        Dim xmlns As String = "<configuration xmlns=""http://schemas.microsoft.com/.NetConfiguration/v2.0"">"
+        File.WriteAllText(Path.Combine(dir, "Web.config"), WebConfig(dir).Replace("<configuration>", xmlns))
         File.Delete(Path.Combine(dir, "StoredProcedures", "LoadStoredProcedures.bat"))
         Install(dir,
                 Sub(dlg)
                     Assert.Equal("Verify Database Connections", dlg.Text)
-                    Assert.Equal(1, Find(Of ListBox)(dlg, "lbxConnections").Items.Count)
+                    Assert.Equal(2, Find(Of ListBox)(dlg, "lbxConnections").Items.Count)
                     Find(Of TextBox)(dlg, "tbxDatabase").Text = "Sales"
                     Click(dlg, "btnOK")
                 End Sub,
                 Message("Unable to verify connection"))
         Assert.Contains("Initial Catalog=Sales;Integrated Security=SSPI", WebConfig(dir))
+        Assert.Contains("Initial Catalog=Log;", WebConfig(dir))
+        Assert.StartsWith(xmlns, WebConfig(dir))
     End Sub
 
     Private Shared Function InstallUtil(ByVal ParamArray args As String()) As String

@@ -25,7 +25,8 @@ Namespace Global.BaseClasses.Configuration
             _Document = New XmlDocument()
             _Document.PreserveWhitespace = True
             _Document.Load(path)
-            For Each element As XmlElement In _Document.SelectNodes("/configuration/appSettings/add")
+            ' By local name, so that a file whose elements are in a namespace (as ASP.NET 2.0's) is read too.
+            For Each element As XmlElement In _Document.SelectNodes("/*[local-name()='configuration']/*[local-name()='appSettings']/*[local-name()='add']")
                 _Elements.Add(element)
                 _Items.Add(New AppSettingsItem(element.GetAttribute("key"), element.GetAttribute("value")))
             Next
