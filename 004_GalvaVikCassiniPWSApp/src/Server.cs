@@ -25,18 +25,20 @@ namespace GalvaVik.Cassini
 		private readonly string			_logFileName;
 		private readonly int			_logLevel;
 		private ArrayList				_virtualDirectories;
-		private readonly Hashtable		_hosts = new Hashtable();
-		private readonly Hashtable		_domains = new Hashtable();
+		// The applications outlive a Server, so that Stop unloads none (an unload as the program exits never
+		// ends): the next Server takes over those it serves and unloads the others.
+		private static readonly Hashtable	_hosts = new Hashtable();
+		private static readonly Hashtable	_domains = new Hashtable();
 
 		public Server(int port, ArrayList virtualDirectories, string logFileName, int logLevel)
 		{
 			_port				= port;
-			_virtualDirectories	= new ArrayList(virtualDirectories);
 			_logFileName		= logFileName;
 			_logLevel			= logLevel;
 			_listener			= new TcpListener(IPAddress.Loopback, port);
 			_listener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, true);
 			_listener.Start();
+			RefreshVirtualDirectories(virtualDirectories);
 		}
 
 		public void Start()
@@ -62,7 +64,6 @@ namespace GalvaVik.Cassini
 		public void Stop()
 		{
 			_listener.Stop();
-			RefreshVirtualDirectories(new ArrayList());
 			Log("Server stopped", LOG_NORMAL);
 		}
 

@@ -179,5 +179,10 @@ public class PWSAppTests
         output = Drive("<configuration><appSettings>", "answer OK", "answer OK", "forms");
         Assert.StartsWith("box GalvaVik Personal Web Server: Unexpected end of file", output);
         Assert.EndsWith("exit 0\n", output);
+
+        // Made unreadable while the server runs, the config shows the error and the program ends.
+        output = Drive(Config(18095, "normal", "/app=" + NewSite()), "get /app/page.aspx", "append PWSAppDriver.exe.config <", "wait 2000", "answer OK", "forms");
+        Assert.StartsWith("get /app/page.aspx 200 Answer=42\nappend PWSAppDriver.exe.config <\nbox GalvaVik Personal Web Server: ", output);
+        Assert.EndsWith("exit 0\n", output);
     }
 }
