@@ -83,6 +83,7 @@ namespace GalvaVik.Cassini.PWSApp
 			fw.NotifyFilter					= NotifyFilters.LastWrite;
 			fw.Filter						= "*.config";
 			fw.Changed						+= new FileSystemEventHandler(OnConfigFileChanged);
+			fw.SynchronizingObject			= this;
 			fw.EnableRaisingEvents			= true;
 
 			_running = false;

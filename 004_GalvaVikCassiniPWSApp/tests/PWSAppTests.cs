@@ -181,8 +181,8 @@ public class PWSAppTests
         Assert.EndsWith("exit 0\n", output);
 
         // Made unreadable while the server runs, the config shows the error and the program ends.
-        output = Drive(Config(18095, "normal", "/app=" + NewSite()), "get /app/page.aspx", "append PWSAppDriver.exe.config <", "wait 2000", "answer OK", "forms");
-        Assert.StartsWith("get /app/page.aspx 200 Answer=42\nappend PWSAppDriver.exe.config <\nbox GalvaVik Personal Web Server: ", output);
-        Assert.EndsWith("exit 0\n", output);
+        output = Drive(Config(18095, "normal", "/app=" + NewSite()), "get /app/page.aspx", "write PWSAppDriver.exe.config <configuration><appSettings>", "wait 2000", "answer OK", "forms");
+        Assert.Matches("^get /app/page.aspx 200 Answer=42\nwrite PWSAppDriver.exe.config <configuration><appSettings>\nbox GalvaVik Personal Web Server: [^\n]*\nexit 0\n$", output);
+        Assert.Single(Log("PWSAppDriver.exe").Split('\n'), line => line.Contains("] Exception: "));
     }
 }

@@ -105,9 +105,13 @@ public static class Driver
                 File.SetLastWriteTime(files[1], DateTime.Now);
                 Console.WriteLine(step);
                 break;
-            case "append":
+            case "write":
+                // Truncated, then written as an editor saves: two change events.
                 string[] text = words[1].Split(new char[] {' '}, 2);
-                File.AppendAllText(text[0], text[1]);
+                using (StreamWriter writer = new StreamWriter(text[0], false)) {
+                    System.Threading.Thread.Sleep(200);
+                    writer.Write(text[1]);
+                }
                 Console.WriteLine(step);
                 break;
             case "wait":
