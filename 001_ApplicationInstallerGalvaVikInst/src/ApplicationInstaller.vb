@@ -121,7 +121,7 @@ Imports System.Windows.Forms
         ' since the user can always open the IIS Configuration dialog to 
         ' add connections after they have configured the virtual directory 
         ' within IIS.
-        If Not IsNothing(appName) AndAlso appName.Length > 0 AndAlso appName <> vDir Then
+        If Not IsNothing(appName) AndAlso appName.Length > 0 AndAlso vDir.Length > 0 AndAlso appName <> vDir Then
             ' Replace the app name with the virtual directory name all
             ' over the web.config file.
             newConfig = originalConfig.Replace(appName + "/", vDir + "/")

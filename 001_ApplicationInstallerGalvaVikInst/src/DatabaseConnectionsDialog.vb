@@ -625,6 +625,7 @@ Public Class DatabaseConnectionsDialog
                     System.Threading.Thread.Sleep(2000)
                     Refresh()
                 Loop
+                process.Close()
             Catch ex As System.Exception
                 MessageBox.Show(ex.Message, "Unable to load stored procedures", _
                                    MessageBoxButtons.OK, _
@@ -641,9 +642,9 @@ Public Class DatabaseConnectionsDialog
 
     ' Wraps a value in quotes so the command interpreter treats it as a single argument
     Private Shared Function QuoteArgument(ByVal value As String) As String
-        ' Nothing or empty is returned unchanged, with no quotes added.
+        ' Nothing or empty becomes an empty quoted argument, so the arguments after it keep their places.
         If String.IsNullOrEmpty(value) Then
-            Return value
+            Return """"""
         End If
         ' Embedded quotes are doubled. For example, ab"c becomes "ab""c".
         Return """" + value.Replace("""", """""") + """"

@@ -56,6 +56,7 @@ Public Class VirtualDirectoryManager
                 Dim entry As New DirectoryEntry(sIISPath)
                 If Not IsNothing(entry) AndAlso Not IsNothing(entry.Properties("Path")) Then
                     sPhysicalPath = CStr(entry.Properties("Path").Item(0))
+                    entry.Close()
                     Return True
                 End If
             End If
@@ -192,8 +193,8 @@ Public Class VirtualDirectoryManager
     End Function
 
     ''' <summary>
-    ''' Rewrites path, read access, realm and authentication on an existing entry. When the entry is
-    ''' missing, nothing is created and False is returned.
+    ''' Rewrites path, read access, realm, authentication and the application setting on an existing
+    ''' entry. When the entry is missing, nothing is created and False is returned.
     ''' </summary>
     Public Overloads Function Update( _
             ByVal sIISPath As String, _
@@ -243,6 +244,11 @@ Public Class VirtualDirectoryManager
                 End Try
 
                 newVDir.CommitChanges()
+                If bIsApp Then
+                    newVDir.Invoke("AppCreate", New Object() {ALWAYS_TRUE})
+                Else
+                    newVDir.Invoke("AppDelete", Nothing)
+                End If
                 newVDir.Close()
                 Return True
 
@@ -282,6 +288,7 @@ Public Class VirtualDirectoryManager
             If VirDirExists(sIISPath) Then
                 DeleteMe = New DirectoryEntry(sIISPath)
                 DeleteMe.Invoke("Delete", Node)
+                DeleteMe.Close()
             End If
 
         Catch ex
@@ -338,7 +345,6 @@ Public Class VirtualDirectoryManager
                 isIntegratedWindowsAuthentication)
 
             If bImpersonate = True Then imp.undoImpersonation()
-            bReturn = True
         Catch ex As Exception
             bReturn = False
         End Try
@@ -384,16 +390,17 @@ Public Class VirtualDirectoryManager
             TotalOutSB = New StringBuilder(1024)
             TotalErrSB = New StringBuilder(1024)
 
-            ' Output is collected until the process exits. The reads after the loop pick up
-            ' anything written last.
+            ' Standard error is read alongside, so that a full error pipe can't stall the tool while
+            ' standard output is read. Output is collected until the process exits. The reads after
+            ' the loop pick up anything written last.
+            Dim ErrorRead As System.Threading.Tasks.Task(Of String) = ErrorReader.ReadToEndAsync()
             While (Not Exe.HasExited)
                 TotalOutSB.Append(OutputReader.ReadToEnd())
-                TotalErrSB.Append(ErrorReader.ReadToEnd())
                 Exe.WaitForExit(50)
             End While
 
             TotalOutSB.Append(OutputReader.ReadToEnd())
-            TotalErrSB.Append(ErrorReader.ReadToEnd())
+            TotalErrSB.Append(ErrorRead.Result)
 
             displayError = TotalErrSB.ToString
             displayOutput = TotalOutSB.ToString
@@ -436,6 +443,7 @@ Public Class VirtualDirectoryManager
 
         software = Registry.LocalMachine.OpenSubKey(key, False)
         nDir = software.GetValue("InstallRoot").ToString
+        software.Close()
 
         '***** Added for iis 6 to set the directory to v1.1, if the user so wishes to
         ' set it to the framework version they wish. Currently only supports "v" versions.

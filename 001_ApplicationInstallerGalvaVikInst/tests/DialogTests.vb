@@ -149,12 +149,15 @@ Public Class DialogTests
                    R(f, "rbtnAuth2").Checked = True
                    T(f, "tbxUser").Text = "sa"
                    T(f, "tbxPassword").Text = "pw"
+                   [Select](f, 2)
                    Click(f, "btnOK")
                End Sub)
         Dim config As String = WebConfig(dir)
         Assert.Contains("value=""Provider=SQLOLEDB;Data Source=127.0.0.1,1;Initial Catalog=Sales;User ID=sa;Password=pw""", config)
         Assert.Contains("Data Source=" + dir + "/shop.mdb""", config)
-        Assert.Equal("MyApp " + dir + " 127.0.0.1,1 Sales sa pw > LoadStoredProcedures.log" + vbLf,
+        ' The Oracle connection has no database name: its place stays, empty.
+        Assert.Equal("MyApp " + dir + " 127.0.0.1,1 Sales sa pw > LoadStoredProcedures.log" + vbLf +
+                     "MyApp " + dir + " orahost  scott tiger > LoadStoredProcedures.log" + vbLf,
                      File.ReadAllText(Path.Combine(dir, "StoredProcedures", "args.txt")))
     End Sub
 End Class

@@ -87,5 +87,11 @@ Public Class InstallerTests
         Dim output As String = InstallUtil("/Dir=" + Path.Combine(dir, "missing"))
         Assert.StartsWith("1 ", output)
         Assert.Contains("rolled back", output)
+
+        ' Without a virtual directory, Web.config is left as it is.
+        dir = NewSite("")
+        Dim original As String = WebConfig(dir)
+        Assert.StartsWith("0 ", InstallUtil("/Dir=" + dir))
+        Assert.Equal(original, WebConfig(dir))
     End Sub
 End Class

@@ -85,6 +85,9 @@ Public Class LibraryTests
         Assert.Equal(Self, WindowsIdentity.GetCurrent().Name)
         Assert.True(manager.CreateVirtualDirWithoutImpersonation(dir, "Blog", False, Nothing, True, False, True))
         Assert.Equal(dir, Metabase("Blog", "Path"))
+        ' Without the site root nothing is created.
+        File.WriteAllText(Path.Combine(dir, "metabase.xml"), "<Metabase />")
+        Assert.False(manager.CreateVirtualDirWithoutImpersonation(dir, "Blog", False, Nothing, True, False, True))
     End Sub
 
     <Fact>
