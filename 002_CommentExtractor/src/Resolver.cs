@@ -187,7 +187,9 @@ public class Resolver : IDisposable
 			return MemberTypes.TypeInfo;
 		}
 		
-		return (MemberTypes)elementTypes[name.ToLower()];
+		// A name that no read assembly holds was resolved as a standard type or through Type.GetType: a type.
+		object memberType = elementTypes[name.ToLower()];
+		return memberType == null ? MemberTypes.TypeInfo : (MemberTypes)memberType;
 	}
 	
 	public ArrayList GetMethodDetails(string name)
@@ -255,7 +257,7 @@ public class Resolver : IDisposable
 		
 		if (location.AliasImports != null) {
 			foreach (ImportsAliasClause import in location.AliasImports) {
-				string nameInImportedNamespace = name.Replace(import.Alias, import.Namespace);
+				string nameInImportedNamespace = Regex.Replace(name, "^" + Regex.Escape(import.Alias) + "(?=\\.|$)", import.Namespace);
 				if (fullNames.Contains(nameInImportedNamespace.ToLower()) && checkMemberType(nameInImportedNamespace, elementType) ) {
 					return nameInImportedNamespace;
 				}

@@ -74,6 +74,10 @@ public class ExtractorTests
         Assert.Contains("Resolving failed: Missing.Thing", output);
         string written = File.ReadAllText(Path.Combine(bin, "Sample.out.xml"));
         Assert.Contains("Gr&#246;&#223;e, &#1055;&#1088;&#1080;&#1074;&#1077;&#1090;, &#199;a &#233;t&#233;", written);
+
+        // A standard type that no read assembly holds is still a type.
+        Assert.Equal("<see cref=\"T:System.String\"/>", new Resolver(new CommentExtractor.Options(new string[0]), null)
+            .ExpandReferences("<see cref=\"String\"/>", new CommentExtractor.Location(null, null, null, null)));
     }
 
     [Fact]

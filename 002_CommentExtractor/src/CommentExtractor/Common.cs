@@ -106,9 +106,9 @@ namespace CommentExtractor
             specialChars.Add("Ó", "&#211;");
             specialChars.Add("Ô", "&#212;");
             specialChars.Add("Õ", "&#213;");
-            specialChars.Add("Ù", "&Ugrave;");
-            specialChars.Add("Ú", "&Uacute;");
-            specialChars.Add("Û", "&Ucirc;");
+            specialChars.Add("Ù", "&#217;");
+            specialChars.Add("Ú", "&#218;");
+            specialChars.Add("Û", "&#219;");
             specialChars.Add("à", "&#224;");
             specialChars.Add("á", "&#225;");
             specialChars.Add("â", "&#226;");
