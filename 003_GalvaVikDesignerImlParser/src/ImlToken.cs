@@ -26,8 +26,8 @@ namespace GalvaVik.Designer.ImlParser {
             if (indexOfBeginQuot == 0)
             {
                 retVal = attrVal.Substring(1, attrVal.Length - 1);
-                int indexOfEndQuot = retVal.IndexOf('"');
-                if (indexOfEndQuot == retVal.Length - 1)
+                int indexOfEndQuot = retVal.LastIndexOf('"');
+                if (indexOfEndQuot >= 0 && indexOfEndQuot == retVal.Length - 1)
                     retVal = retVal.Substring(0, indexOfEndQuot);
                 return retVal;
             }
@@ -36,8 +36,8 @@ namespace GalvaVik.Designer.ImlParser {
             if (indexOfBeginQuot == 0)
             {
                 retVal = attrVal.Substring(1, attrVal.Length - 1);
-                int indexOfEndQuot = retVal.IndexOf('\'');
-                if (indexOfEndQuot == retVal.Length - 1)
+                int indexOfEndQuot = retVal.LastIndexOf('\'');
+                if (indexOfEndQuot >= 0 && indexOfEndQuot == retVal.Length - 1)
                     retVal = retVal.Substring(0, indexOfEndQuot);
                 return retVal;
             }

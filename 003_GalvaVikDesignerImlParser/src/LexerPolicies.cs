@@ -66,12 +66,8 @@ using System.Collections;
 					}
 				}
 			}
-			if (listedInSpecificRestriction) 
-			{
-				return errors;
-			}
 			IEnumerator generalAttrRestrictionsIt = generalAttrRestrictions.GetEnumerator();
-			while (generalAttrRestrictionsIt.MoveNext())
+			while (!listedInSpecificRestriction && generalAttrRestrictionsIt.MoveNext())
 			{
 				AttributeRestriction attrRestriction = (AttributeRestriction)generalAttrRestrictionsIt.Current;
 				switch (attrRestriction.presenceType)
@@ -117,7 +113,7 @@ using System.Collections;
 			while (specificIt.MoveNext())
 			{
 				AttributeRestriction restriction = (AttributeRestriction)specificIt.Current;
-				if (restriction.elementName.Equals(elementName) && restriction.attributeName.Equals(attributeName))
+				if (restriction.elementName.Equals(elementName.Substring(elementName.IndexOf(':') + 1)) && restriction.attributeName.Equals(attributeName))
 				{
 					foundSpecificRestriction = true;
 					checkMessages = checkMessages + restriction.CheckValue(elementName, attributeName, attributeValue);
@@ -189,7 +185,7 @@ using System.Collections;
 					return "";
 				}
 			}
-			else if (!this.elementName.Equals(elementName) || !this.attributeName.Equals(attributeName))
+			else if (!this.elementName.Equals(elementName.Substring(elementName.IndexOf(':') + 1)) || !this.attributeName.Equals(attributeName))
 			{
 				return "";
 			}

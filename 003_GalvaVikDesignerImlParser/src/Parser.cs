@@ -32,7 +32,14 @@ namespace GalvaVik.Designer.ImlParser
 				Console.Out.WriteLine("The file " + filePath + " is not found");
 				return null;
 			}
-			return Parse(textReader);
+			try
+			{
+				return Parse(textReader);
+			}
+			finally
+			{
+				textReader.Close();
+			}
 		}
 		
 		/// <summary>

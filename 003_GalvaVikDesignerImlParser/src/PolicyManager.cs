@@ -34,6 +34,8 @@ namespace GalvaVik.Designer.ImlParser
 		public static IList CheckAttributes(string prefixedTagName, IDictionary attributes)
 		{
 			IList lexerErrors = new ArrayList();
+			// The policies' prefixes and tags are kept upper-cased.
+			prefixedTagName = prefixedTagName.ToUpper(System.Globalization.CultureInfo.InvariantCulture);
 			string[] arr = prefixedTagName.Split(":".ToCharArray());
 			string prefix = arr[0];
 			string tag    = arr[1];
@@ -59,7 +61,8 @@ namespace GalvaVik.Designer.ImlParser
 		{
 			IList errors = new ArrayList();
 			DateTime newModificationTime = File.GetLastWriteTime(policySchemaFile);
-			if (newModificationTime.CompareTo(policySchemaLastModification) <= 0)
+			if (newModificationTime.CompareTo(policySchemaLastModification) <= 0 &&
+				File.GetLastWriteTime(policyFile).CompareTo(policyLastModification) <= 0)
 			{
 				return errors;
 			}

@@ -141,6 +141,17 @@ public class ParserTests
         Assert.Contains("Error in element [GEN:FIELD] . The attribute [NAME] is madatory", error);
         Assert.Contains("lineNumber = 2", error);
         new Parser().ParseString("<GEN:FOREACH NAME=\"Orders\"><GEN:GROUP NAME=\"_b1\"/></GEN:FOREACH>");
+        // The prefix and tag are found in any case.
+        Assert.Equal("\nError in element [GEN:FOREACH] . The attribute [NAME] is madatory", Assert.Single(PolicyManager.CheckAttributes("gen:Foreach", new SortedList())));
+
+        // A value restriction of one tag's attribute.
+        string policy = File.ReadAllText(Path.Combine(xmlDir, "Parser.policy"));
+        WithFile("Parser.policy", policy.Replace("</Prefix>",
+            "<AttributeRestriction><Name>GROUP:NAME</Name><ValueRestriction>G[0-9]+</ValueRestriction></AttributeRestriction></Prefix>"), () =>
+        {
+            Assert.Contains("Bad value [_b1] for attribute [NAME] of element [GEN:GROUP]", ParseError("<GEN:GROUP NAME=\"_b1\"/>"));
+            new Parser().ParseString("<GEN:GROUP NAME=\"G1\"/>");
+        });
     }
 
     [Fact]
@@ -160,6 +171,9 @@ public class ParserTests
             WithFile("Parser.policy", policy.Replace("<Name>FOREACH:TYPE</Name>", "<Name>FOREACH</Name>"), () =>
                 Assert.Contains("There is a problem validating parser policy file", ParseError("a"))));
         new Parser().ParseString("a");
+        // The policy alone edited is validated again.
+        WithFile("Parser.policy", policy.Replace("<Name>FOREACH:TYPE</Name>", "<Name>FOREACH</Name>"), () =>
+            Assert.Contains("There is a problem validating parser policy file", ParseError("a")));
     }
 
     [Fact]
