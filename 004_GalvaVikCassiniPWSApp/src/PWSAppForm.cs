@@ -96,7 +96,13 @@ namespace GalvaVik.Cassini.PWSApp
 			LogMessage("Starting...", LOG_NORMAL);
 			statusBarPanel1.Text = "Starting...";
 
+			_virtualDirectories.Clear();
 			ReadConfiguration();
+			// A config that can't be read has shown its error and closed the form.
+			if (IsDisposed)
+			{
+				return;
+			}
 			this.labelPortVal.Text = _portNumber.ToString();
 
 			try
@@ -561,6 +567,8 @@ namespace GalvaVik.Cassini.PWSApp
 		private void EnableStart()
 		{
 			System.Resources.ResourceManager resources = new System.Resources.ResourceManager(typeof(PWSAppForm));
+			buttonStart.Image.Dispose();
+			buttonStop.Image.Dispose();
 			Bitmap  bmp				= (Bitmap)resources.GetObject("buttonStart.Image");
 			bmp.MakeTransparent();
 			buttonStart.Image		= (Bitmap)bmp;
@@ -582,6 +590,8 @@ namespace GalvaVik.Cassini.PWSApp
 		private void EnableStop()
 		{
 			System.Resources.ResourceManager resources = new System.Resources.ResourceManager(typeof(PWSAppForm));
+			buttonStart.Image.Dispose();
+			buttonStop.Image.Dispose();
 			Bitmap	bmp				= (Bitmap)resources.GetObject("buttonStart.Image");
 			bmp						= ConvertToGray(bmp);
 			bmp.MakeTransparent();
@@ -616,6 +626,7 @@ namespace GalvaVik.Cassini.PWSApp
 					}
 				}
 			}
+			source.Dispose();
 			return dest;
 		}
 

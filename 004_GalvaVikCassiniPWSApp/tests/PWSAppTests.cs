@@ -175,10 +175,10 @@ public class PWSAppTests
         Assert.Equal("box GalvaVik Personal Web Server: Address already in use\nexit 0\n", output);
         Assert.Contains("] Exception: Address already in use", Log("PWSAppDriver.exe"));
 
-        // Start then goes on with port 80, which only root may take: anyone else sees a second error.
-        output = Drive("<configuration><appSettings>", "answer OK", "answer OK", "forms");
-        Assert.StartsWith("box GalvaVik Personal Web Server: Unexpected end of file", output);
-        Assert.EndsWith("exit 0\n", output);
+        // Unreadable at the start, the config shows its error and no server starts.
+        output = Drive("<configuration><appSettings>", "answer OK", "forms");
+        Assert.Matches("^box GalvaVik Personal Web Server: Unexpected end of file[^\n]*\nexit 0\n$", output);
+        Assert.DoesNotContain("Instantiating Server", Log("PWSAppDriver.exe"));
 
         // Made unreadable while the server runs, the config shows the error and the program ends.
         output = Drive(Config(18095, "normal", "/app=" + NewSite()), "get /app/page.aspx", "write PWSAppDriver.exe.config <configuration><appSettings>", "wait 2000", "answer OK", "forms");
