@@ -241,8 +241,7 @@ Public Class DatabaseConnectionsDialog
 
             If .ShowDialog = DialogResult.OK Then
                 Dim filename As String = .FileName
-                If (Not filename Is Nothing) AndAlso _
-                   (Not filename Is Nothing) Then
+                If (Not filename Is Nothing) Then
                     tbxServer.Text = filename
                 End If
             End If

@@ -28,8 +28,6 @@ Public Class Impersonation
         Dim dupeTokenHandle As New IntPtr(0)
         Dim returnValue As Boolean
 
-        Const LOGON32_PROVIDER_DEFAULT As Integer = 0
-        Const LOGON32_LOGON_INTERACTIVE As Integer = 2
         Const SecurityImpersonation As Integer = 2
 
         ' Both API calls return nonzero on success. The logon token is duplicated at impersonation

@@ -101,7 +101,7 @@ Public Class VirtualDirectoryManager
             ByVal isIntegratedWindowsAuthentication As Boolean _
             ) As Boolean
 
-        Const ALWAYS_TRUE As Boolean = True
+        Const IN_PROCESS As Boolean = True
 
         Try
             ' The new directory is added as a child of the site root, so the root must exist.
@@ -112,7 +112,7 @@ Public Class VirtualDirectoryManager
                 Dim VD As DirectoryEntries = vroot.Children
                 ' The child gets the root's schema class. It is committed at once so the entry
                 ' exists before its properties are written.
-                Dim newVDir As DirectoryEntry = VD.Add(sVirDirName, vroot.SchemaClassName.ToString())
+                Dim newVDir As DirectoryEntry = VD.Add(sVirDirName, vroot.SchemaClassName)
                 newVDir.CommitChanges()
                 newVDir.Properties("Path")(0) = sPhysicalPath
                 newVDir.Properties("AccessRead")(0) = True
@@ -128,23 +128,17 @@ Public Class VirtualDirectoryManager
                     If Not isAuthenticationAnonymous Then
                         newVDir.Properties("AuthAnonymous")(0) = False
                     Else
-                        If isAuthenticationAnonymous = ALWAYS_TRUE Then
-                            newVDir.Properties("AuthAnonymous")(0) = True
-                        End If
+                        newVDir.Properties("AuthAnonymous")(0) = True
                     End If
                     If Not isAuthenticationBasic Then
                         newVDir.Properties("AuthBasic")(0) = False
                     Else
-                        If isAuthenticationBasic = ALWAYS_TRUE Then
-                            newVDir.Properties("AuthBasic")(0) = True
-                        End If
+                        newVDir.Properties("AuthBasic")(0) = True
                     End If
                     If Not isIntegratedWindowsAuthentication Then
                         newVDir.Properties("AuthNTLM")(0) = False
                     Else
-                        If isIntegratedWindowsAuthentication = ALWAYS_TRUE Then
-                            newVDir.Properties("AuthNTLM")(0) = True
-                        End If
+                        newVDir.Properties("AuthNTLM")(0) = True
                     End If
                 Catch ex As Exception
                 End Try
@@ -153,7 +147,7 @@ Public Class VirtualDirectoryManager
                 ' Either makes the directory an application or removes any application definition
                 ' from it.
                 If bIsApp Then
-                    newVDir.Invoke("AppCreate", New Object() {ALWAYS_TRUE})
+                    newVDir.Invoke("AppCreate", New Object() {IN_PROCESS})
                     newVDir.CommitChanges()
                 Else
                     newVDir.Invoke("AppDelete", Nothing)
@@ -206,7 +200,7 @@ Public Class VirtualDirectoryManager
             ByVal isIntegratedWindowsAuthentication As Boolean _
             ) As Boolean
 
-        Const ALWAYS_TRUE As Boolean = True
+        Const IN_PROCESS As Boolean = True
 
         Try
 
@@ -222,30 +216,24 @@ Public Class VirtualDirectoryManager
                     If Not isAuthenticationAnonymous Then
                         newVDir.Properties("AuthAnonymous")(0) = False
                     Else
-                        If isAuthenticationAnonymous = ALWAYS_TRUE Then
-                            newVDir.Properties("AuthAnonymous")(0) = True
-                        End If
+                        newVDir.Properties("AuthAnonymous")(0) = True
                     End If
                     If Not isAuthenticationBasic Then
                         newVDir.Properties("AuthBasic")(0) = False
                     Else
-                        If isAuthenticationBasic = ALWAYS_TRUE Then
-                            newVDir.Properties("AuthBasic")(0) = True
-                        End If
+                        newVDir.Properties("AuthBasic")(0) = True
                     End If
                     If Not isIntegratedWindowsAuthentication Then
                         newVDir.Properties("AuthNTLM")(0) = False
                     Else
-                        If isIntegratedWindowsAuthentication = ALWAYS_TRUE Then
-                            newVDir.Properties("AuthNTLM")(0) = True
-                        End If
+                        newVDir.Properties("AuthNTLM")(0) = True
                     End If
                 Catch ex As Exception
                 End Try
 
                 newVDir.CommitChanges()
                 If bIsApp Then
-                    newVDir.Invoke("AppCreate", New Object() {ALWAYS_TRUE})
+                    newVDir.Invoke("AppCreate", New Object() {IN_PROCESS})
                 Else
                     newVDir.Invoke("AppDelete", Nothing)
                 End If
@@ -275,7 +263,6 @@ Public Class VirtualDirectoryManager
     Public Overloads Sub Delete(ByVal sIISPath As String, ByVal sVirDirName As String)
 
         Dim DeleteMe As DirectoryEntry
-        Dim Node As Object()
         Dim ex As Exception
 
         Try
@@ -283,11 +270,10 @@ Public Class VirtualDirectoryManager
             Dim valueAry(1) As Object
             valueAry(0) = "IISWebVirtualDir"
             valueAry(1) = sVirDirName.ToString()
-            Node = valueAry
 
             If VirDirExists(sIISPath) Then
                 DeleteMe = New DirectoryEntry(sIISPath)
-                DeleteMe.Invoke("Delete", Node)
+                DeleteMe.Invoke("Delete", valueAry)
                 DeleteMe.Close()
             End If
 
