@@ -269,9 +269,9 @@ public class Resolver : IDisposable
 		}
 	
 		if (!name.ToLower().StartsWith("system")) {
-			object x = Type.GetType("System." + name);
-			if (x != null) {
-				return x.ToString();
+			Type systemType = Type.GetType("System." + name);
+			if (systemType != null) {
+				return systemType.ToString();
 			}
 		}
 		
@@ -284,8 +284,8 @@ public class Resolver : IDisposable
 
 	public string GetMethodSignature(MethodDeclaration method, Location location)
 	{
-		MemberTypes cToCheck = method.Name.ToLower() == "#ctor" ? MemberTypes.Constructor : MemberTypes.Method;
-		string methodFullname = Resolve(method.Name, cToCheck, location);
+		MemberTypes memberType = method.Name.ToLower() == "#ctor" ? MemberTypes.Constructor : MemberTypes.Method;
+		string methodFullname = Resolve(method.Name, memberType, location);
 		
 		ArrayList details = GetMethodDetails(methodFullname);
 		if (details == null) {

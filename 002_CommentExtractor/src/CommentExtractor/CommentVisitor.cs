@@ -14,7 +14,7 @@ namespace CommentExtractor
 		private NamespaceDeclaration currentNamespace = null;
 		private string rootnamespace;
 
-		private string getFullQuantifiedName(string name)
+		private string getFullyQualifiedName(string name)
 		{
 			string typeName = getParentType();
             typeName = Common.CombineNames(currentNamespace, typeName);
@@ -97,7 +97,7 @@ namespace CommentExtractor
 		}
 		public object Visit(TypeDeclaration typeDeclaration, object data)
 		{
-			string typeName = getFullQuantifiedName(typeDeclaration.Name);
+			string typeName = getFullyQualifiedName(typeDeclaration.Name);
 			types.Push(typeDeclaration);
 			// write comments
 			docGenerator.writeComments(typeDeclaration.Specials, typeName, getLocation(), System.Reflection.MemberTypes.TypeInfo);
@@ -109,20 +109,19 @@ namespace CommentExtractor
 		}
 		public object Visit(DelegateDeclaration delegateDeclaration, object data)
 		{
-			string typeName = getParentType();
 			// write comments
-			docGenerator.writeComments(delegateDeclaration.Specials, getFullQuantifiedName(delegateDeclaration.Name), getLocation(), System.Reflection.MemberTypes.TypeInfo);
+			docGenerator.writeComments(delegateDeclaration.Specials, getFullyQualifiedName(delegateDeclaration.Name), getLocation(), System.Reflection.MemberTypes.TypeInfo);
 			return null;
 		}
 		public object Visit(Field field, object data)
 		{
-			docGenerator.writeComments(field.Specials, getFullQuantifiedName(field.Name), getLocation(), System.Reflection.MemberTypes.Field);
+			docGenerator.writeComments(field.Specials, getFullyQualifiedName(field.Name), getLocation(), System.Reflection.MemberTypes.Field);
 			return null;
 		}
 		public object Visit(FieldDeclaration fieldDeclaration, object data)
 		{
 			foreach (Field field in fieldDeclaration.Fields) {
-				docGenerator.writeComments(fieldDeclaration.Specials, getFullQuantifiedName(field.Name), getLocation(), System.Reflection.MemberTypes.Field);
+				docGenerator.writeComments(fieldDeclaration.Specials, getFullyQualifiedName(field.Name), getLocation(), System.Reflection.MemberTypes.Field);
 			}
 			return null;
 		}
@@ -152,7 +151,7 @@ namespace CommentExtractor
 		}
 		public object Visit(EventDeclaration eventDeclaration, object data)
 		{
-			docGenerator.writeComments(eventDeclaration.Specials, getFullQuantifiedName(eventDeclaration.EventName), getLocation(), System.Reflection.MemberTypes.Event);
+			docGenerator.writeComments(eventDeclaration.Specials, getFullyQualifiedName(eventDeclaration.EventName), getLocation(), System.Reflection.MemberTypes.Event);
 			return null;
 		}
 		public object Visit(ConstructorDeclaration constructorDeclaration, object data)
