@@ -5,30 +5,30 @@ namespace GalvaVik.Designer.ImlParser {
     [Serializable]
     public class ImlParseException : System.Exception, System.Runtime.Serialization.ISerializable 
     {
-        private IList errorOrWranMessages;
+        private IList errorOrWarnMessages;
     
-        public ImlParseException(IList errorOrWranMessages) : base()
+        public ImlParseException(IList errorOrWarnMessages) : base()
         {
-            this.errorOrWranMessages = errorOrWranMessages;
+            this.errorOrWarnMessages = errorOrWarnMessages;
         }
     
         public ImlParseException(string message) : base()
         {
-            this.errorOrWranMessages = new ArrayList();
-            this.errorOrWranMessages.Add(message);
+            this.errorOrWarnMessages = new ArrayList();
+            this.errorOrWarnMessages.Add(message);
         }
     
         public IList GetErrorOrWarnMessages()
         {
-            return errorOrWranMessages;
+            return errorOrWarnMessages;
         }
 
         public override string ToString()
         {
             string result = "";
-            if (errorOrWranMessages.Count != 0) {
-                result = "" + errorOrWranMessages.Count + " error or warning messages\n";
-                IEnumerator iter = errorOrWranMessages.GetEnumerator();
+            if (errorOrWarnMessages.Count != 0) {
+                result = "" + errorOrWarnMessages.Count + " error or warning messages\n";
+                IEnumerator iter = errorOrWarnMessages.GetEnumerator();
                 while (iter.MoveNext()) {
                     object parseMsg = iter.Current;
                     result += "\n" + parseMsg;

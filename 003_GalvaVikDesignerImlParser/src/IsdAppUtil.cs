@@ -111,7 +111,7 @@ namespace GalvaVik.Designer.ImlParser
 
             XmlAttribute nameAttr = forEachNode.OwnerDocument.
                 CreateAttribute(forEachNode.Prefix, "NAME", forEachNode.NamespaceURI);
-            nameAttr.Value = ((XmlAttribute) forEachNode.Attributes["NAME", IsdXmlSerializer.NameSpaceUri]).Value;
+            nameAttr.Value = forEachNode.Attributes["NAME", IsdXmlSerializer.NameSpaceUri].Value;
             currentGroupNode.Attributes.Append(nameAttr);
 
             XmlAttribute typeAttr = forEachNode.OwnerDocument.
@@ -148,7 +148,7 @@ namespace GalvaVik.Designer.ImlParser
                     if (parentNodeChild is XmlElement) 
 					{
                         XmlElement newOrClone = (XmlElement) parentNodeChild.CloneNode(true);
-                        XmlAttribute subNameAttribute = (XmlAttribute) newOrClone.Attributes["NAME", IsdXmlSerializer.NameSpaceUri];
+                        XmlAttribute subNameAttribute = newOrClone.Attributes["NAME", IsdXmlSerializer.NameSpaceUri];
                         if (subNameAttribute != null) {
                             subNameAttribute.Value = prefix + subNameAttribute.Value + suffix;
                         }

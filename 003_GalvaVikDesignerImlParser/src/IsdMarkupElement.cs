@@ -63,8 +63,8 @@ namespace GalvaVik.Designer.ImlParser
 		{
 			IList errors = new ArrayList();
 			
-			string iinstallDirectory = ImlParserUtil.GetInstallDirectory();
-			String schemaFile = iinstallDirectory+"\\Designer\\"+"XML\\Schema\\"+prefix+"\\"+tag+".xsd";
+			string installDirectory = ImlParserUtil.GetInstallDirectory();
+			String schemaFile = installDirectory+"\\Designer\\"+"XML\\Schema\\"+prefix+"\\"+tag+".xsd";
 			if (_XmlSchemaCache.Contains(schemaFile) || System.IO.File.Exists(schemaFile))
 			{
 				System.IO.StringReader strReader = new System.IO.StringReader(this.GetTopLevelStructureAsXmlStr());

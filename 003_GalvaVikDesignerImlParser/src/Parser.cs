@@ -74,8 +74,7 @@ namespace GalvaVik.Designer.ImlParser
 		private static bool IsWhiteSpaceOnly(string text)
 		{			
 			Regex reg = new Regex(@"\S");
-			bool test = reg.IsMatch(text);
-			return !test;
+			return !reg.IsMatch(text);
 		}
 		private IsdRootElement Parse(TextReader toParse)
 		{
@@ -127,7 +126,7 @@ namespace GalvaVik.Designer.ImlParser
 							{
 								Console.Out.WriteLine("Token = " + t);
 							}
-							if (t.Type == 1)
+							if (t.Type == IMLLexerTokenTypes.EOF)
 							{
 								done = true;
 							}
@@ -137,7 +136,7 @@ namespace GalvaVik.Designer.ImlParser
 				catch (Exception)
 				{
 					topLevelElements = new ArrayList();
-					ImlParseMessage rrmError = new ImlParseMessage();
+					ImlParseMessage lexerError = new ImlParseMessage();
 					string lexerException = "Lexical error around line " + exBeginLine + " column " +
 						exBeginColumn + " in file : " + filename + " .";
 					if (t != null)
@@ -147,10 +146,10 @@ namespace GalvaVik.Designer.ImlParser
 						imlToken.beginLine   = exBeginLine;
 						imlToken.beginColumn = exBeginColumn;
 						imlToken.text        = "";
-						rrmError.token = imlToken;
+						lexerError.token = imlToken;
 					}
-					rrmError.rawErrorMessage = lexerException;
-					topLevelElements.Add(rrmError);
+					lexerError.rawErrorMessage = lexerException;
+					topLevelElements.Add(lexerError);
 					throw new ImlParseException(topLevelElements);
 				}
 			}

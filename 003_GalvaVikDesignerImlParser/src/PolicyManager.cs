@@ -139,7 +139,7 @@ namespace GalvaVik.Designer.ImlParser
 		{
 			IList errors = new ArrayList();
 			IsdXmlSerializer xmlSerializer = new IsdXmlSerializer();
-			XmlNode xmlNode = (XmlNode)xmlSerializer.Visit(rootElement);
+			xmlSerializer.Visit(rootElement);
 			return errors;
 		}
 	}
