@@ -571,12 +571,12 @@ namespace GalvaVik.Cassini.PWSApp
 			buttonStop.Image.Dispose();
 			Bitmap  bmp				= (Bitmap)resources.GetObject("buttonStart.Image");
 			bmp.MakeTransparent();
-			buttonStart.Image		= (Bitmap)bmp;
+			buttonStart.Image		= bmp;
 
 			Bitmap	bmp1			= (Bitmap)resources.GetObject("buttonStop.Image");
 			bmp1					= ConvertToGray(bmp1);
 			bmp1.MakeTransparent();
-			buttonStop.Image		= (Bitmap)bmp1;
+			buttonStop.Image		= bmp1;
 
 			buttonStart.Enabled		= true;
 			menuItemStart.Enabled	= true;
@@ -595,11 +595,11 @@ namespace GalvaVik.Cassini.PWSApp
 			Bitmap	bmp				= (Bitmap)resources.GetObject("buttonStart.Image");
 			bmp						= ConvertToGray(bmp);
 			bmp.MakeTransparent();
-			buttonStart.Image		= (Bitmap)bmp;
+			buttonStart.Image		= bmp;
 
 			Bitmap	bmp1			= (Bitmap)resources.GetObject("buttonStop.Image");
 			bmp1.MakeTransparent();
-			buttonStop.Image		= (Bitmap)bmp1;
+			buttonStop.Image		= bmp1;
 
 			buttonStart.Enabled		= false;
 			menuItemStart.Enabled	= false;
